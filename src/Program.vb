@@ -116,6 +116,8 @@ Module Program
                 End If
             Catch
                 writeDebugData("while ex")
+                ' Drop the failed command, so the next pass reads the next line.
+                dde = ""
             End Try
 
         Loop
