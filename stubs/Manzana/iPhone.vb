@@ -34,14 +34,19 @@ Public Class iPhone
     End Function
 
     Public Function Exists(ByVal devicePath As String) As Boolean
-        Return IsConnected AndAlso (File.Exists(LocalPath(devicePath)) OrElse Directory.Exists(LocalPath(devicePath)))
+        If Not IsConnected Then
+            Return False
+        End If
+        Dim local As String = LocalPath(devicePath)
+        Return File.Exists(local) OrElse Directory.Exists(local)
     End Function
 
     Public Sub DeleteFile(ByVal devicePath As String)
-        If Not File.Exists(LocalPath(devicePath)) Then
+        Dim local As String = LocalPath(devicePath)
+        If Not File.Exists(local) Then
             Throw New FileNotFoundException("No such file on the device.", devicePath)
         End If
-        File.Delete(LocalPath(devicePath))
+        File.Delete(local)
     End Sub
 
     Public Sub CreateDirectory(ByVal devicePath As String)
