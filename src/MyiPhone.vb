@@ -150,9 +150,10 @@ Public Class MyiPhone
 
             label = Format(Me.FileSize(sourceOnPhone) \ System.Convert.ToUInt64(ChunkLen), "0")
             tick = System.Environment.TickCount ' start a timmer (milliseconds)
-            Dim localFile As FileStream
+            Dim localFile As FileStream = Nothing
+            Dim phoneFile As Manzana.iPhoneFile = Nothing
             Try
-                Dim phoneFile As Manzana.iPhoneFile = Manzana.iPhoneFile.OpenRead(Me, sourceOnPhone)
+                phoneFile = Manzana.iPhoneFile.OpenRead(Me, sourceOnPhone)
                 localFile = File.OpenWrite(destinationOnComputer)
 
                 Dim ChunkActual As Integer = phoneFile.Read(Buf, 0, ChunkLen)
@@ -189,6 +190,8 @@ Public Class MyiPhone
             Catch ex As Exception
                 success = False
             Finally
+                If phoneFile IsNot Nothing Then phoneFile.Close()
+                If localFile IsNot Nothing Then localFile.Close()
             End Try
         Else
             success = False
@@ -257,9 +260,11 @@ Public Class MyiPhone
             End Try
         End If
 
+        Dim phoneStream As Manzana.iPhoneFile = Nothing
+        Dim pcStream As FileStream = Nothing
         Try
-            Dim phoneStream As Manzana.iPhoneFile = Manzana.iPhoneFile.OpenWrite(Me, dPhone)
-            Dim pcStream As FileStream = File.OpenRead(sPC)
+            phoneStream = Manzana.iPhoneFile.OpenWrite(Me, dPhone)
+            pcStream = File.OpenRead(sPC)
             Dim count As Integer
             count = pcStream.Read(Buf, 0, Buf.Length)
             While (count > 0)
@@ -271,6 +276,8 @@ Public Class MyiPhone
         Catch ex As Exception
             Return False
         Finally
+            If phoneStream IsNot Nothing Then phoneStream.Close()
+            If pcStream IsNot Nothing Then pcStream.Close()
         End Try
         Return True
     End Function
