@@ -90,10 +90,10 @@ Module Program
                 ' Replies of two characters or fewer are not printed. Each printed reply comes
                 ' after the echoed command line and CRLF.
                 If (iphoneRes <> "") And (iphoneRes.Length > 2) Then
-                    Console.WriteLine(preIDDE & Chr(13) & Chr(10) & iphoneRes)
+                    Console.WriteLine(preIDDE & vbCrLf & iphoneRes)
                 End If
                 If pCounter < 4 Then
-                    writeDebugData("wl res:" & preIDDE & Chr(13) & iphoneRes)
+                    writeDebugData("wl res:" & preIDDE & vbCr & iphoneRes)
                 End If
                 dde = Console.ReadLine()
 
@@ -104,7 +104,7 @@ Module Program
                 Else
                     preIDDE = dde
                 End If
-                dataArray = dde.Split(Chr(9))
+                dataArray = dde.Split(vbTab)
                 pathArray = UBound(dataArray)
                 dde = dataArray(0)
                 ' Missing fields keep the previous command's p0 and p1.
