@@ -10,12 +10,12 @@ Module Program
     ''' that, each line is a command, then an optional tab and p0, then an optional tab and p1.
     ''' </summary>
     Sub Main()
-        Dim pathArray As Integer
-        Dim p0, p1, dde, iphoneRes, preIDDE As String
+        Dim lastFieldIndex As Integer
+        Dim p0, p1, command, iphoneRes, commandLine As String
         Dim pCounter As Integer = 0
         writeDebug = createDebugFile()
         writeDebugData("Started")
-        dde = Console.ReadLine()
+        command = Console.ReadLine()
         writeDebugData("Ready")
         ' Set to UTF-8 so device paths with non-ASCII characters arrive intact. The first line was
         ' read before this.
@@ -46,17 +46,17 @@ Module Program
             writeDebugData("cc true")
         End If
 
-        dde = ""
+        command = ""
         p0 = ""
         p1 = ""
-        preIDDE = ""
+        commandLine = ""
         ' Each pass runs the previous command, then reads the next one. The first pass has an
         ' empty command, so it prints nothing.
-        Do While (dde <> "quit")
+        Do While (command <> "quit")
             Try
                 pCounter += 1
                 iphoneRes = ""
-                Select Case dde
+                Select Case command
                     Case "ic"
                         iphoneRes = boolToString(iPhoneInterface.IsConnected)
                     Case "gp"
@@ -90,34 +90,34 @@ Module Program
                 ' Replies of two characters or fewer are not printed. Each printed reply comes
                 ' after the echoed command line and CRLF.
                 If (iphoneRes <> "") And (iphoneRes.Length > 2) Then
-                    Console.WriteLine(preIDDE & vbCrLf & iphoneRes)
+                    Console.WriteLine(commandLine & vbCrLf & iphoneRes)
                 End If
                 If pCounter < 4 Then
-                    writeDebugData("wl res:" & preIDDE & vbCr & iphoneRes)
+                    writeDebugData("wl res:" & commandLine & vbCr & iphoneRes)
                 End If
-                dde = Console.ReadLine()
+                command = Console.ReadLine()
 
                 ' End of input and "q" exit at once. "quit" ends through the loop condition.
-                If dde Is Nothing OrElse dde = "q" Then
+                If command Is Nothing OrElse command = "q" Then
                     writeDebugData("quit")
                     Exit Sub
                 Else
-                    preIDDE = dde
+                    commandLine = command
                 End If
-                dataArray = dde.Split(vbTab)
-                pathArray = UBound(dataArray)
-                dde = dataArray(0)
+                dataArray = command.Split(vbTab)
+                lastFieldIndex = UBound(dataArray)
+                command = dataArray(0)
                 ' Missing fields keep the previous command's p0 and p1.
-                If pathArray > 0 Then
+                If lastFieldIndex > 0 Then
                     p0 = dataArray(1)
                 End If
-                If pathArray > 1 Then
+                If lastFieldIndex > 1 Then
                     p1 = dataArray(2)
                 End If
             Catch
                 writeDebugData("while ex")
                 ' Drop the failed command, so the next pass reads the next line.
-                dde = ""
+                command = ""
             End Try
 
         Loop
@@ -157,12 +157,12 @@ Module Program
     ''' Mod 25 gives 0 to 24, so only A to Y appear. For example, byte 200 gives "A".
     ''' </summary>
     Function generateCheckValue() As String
-        Dim xx As Integer
+        Dim i As Integer
         Dim checkValue As String = ""
-        Dim rndSeed As New System.Security.Cryptography.RNGCryptoServiceProvider()
+        Dim generator As New System.Security.Cryptography.RNGCryptoServiceProvider()
         Dim rndByte(0) As Byte
-        For xx = 0 To 19
-            rndSeed.GetBytes(rndByte)
+        For i = 0 To 19
+            generator.GetBytes(rndByte)
             checkValue = checkValue & Chr(65 + (rndByte(0) Mod 25))
         Next
         Return checkValue
