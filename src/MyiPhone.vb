@@ -118,8 +118,6 @@ Public Class MyiPhone
         Dim ChunkLen As Integer = Buf.Length
         Dim success As Boolean = False
         Dim copycancelled As Boolean
-        Dim tick As Integer
-        Dim waiter As Integer
         Dim label As String
 
         If Me.Exists(sourceOnPhone) = False Then
@@ -149,7 +147,6 @@ Public Class MyiPhone
             copycancelled = False
 
             label = Format(Me.FileSize(sourceOnPhone) \ System.Convert.ToUInt64(ChunkLen), "0")
-            tick = System.Environment.TickCount ' start a timmer (milliseconds)
             Dim localFile As FileStream = Nothing
             Dim phoneFile As Manzana.iPhoneFile = Nothing
             Try
@@ -172,10 +169,6 @@ Public Class MyiPhone
                             currentTick = xx
                             Console.WriteLine("curchunk" & vbTab & Format(waiterchunk, "0") & "/" & label)
                         End If
-
-                        waiter = 0
-                    Else
-                        waiter += 1
                     End If
                     waiterchunk += 1
                 End While
@@ -185,7 +178,6 @@ Public Class MyiPhone
                 If copycancelled = True Then
                     File.Delete(destinationOnComputer)
                 End If
-                tick = System.Environment.TickCount - tick
                 success = True
             Catch ex As Exception
                 success = False
@@ -210,7 +202,6 @@ Public Class MyiPhone
     ''' </summary>
     Function copyToPhoneAt(ByVal sourceOnComputer As String, ByVal destinationOnPhone As String) As String
         Dim wasSuccessful As Boolean = False
-        Dim folderName As String = Path.GetDirectoryName(sourceOnComputer)
         Dim fileName As String = Path.GetFileName(sourceOnComputer)
         If destinationOnPhone.EndsWith("/") Then
             destinationOnPhone = destinationOnPhone & UnfixPhoneFilename(fileName)
