@@ -134,7 +134,7 @@ Public Class MyiPhone
             End Try
         End If
 
-        Dim xx, waiterchunk, currentTick As Integer
+        Dim nowTick, chunkIndex, lastCheckTick As Integer
         label = "0"
 
         If Me.Exists(sourceOnPhone) Then
@@ -154,23 +154,23 @@ Public Class MyiPhone
                 localFile = File.OpenWrite(destinationOnComputer)
 
                 Dim ChunkActual As Integer = phoneFile.Read(Buf, 0, ChunkLen)
-                currentTick = System.Environment.TickCount
-                waiterchunk = 0
+                lastCheckTick = System.Environment.TickCount
+                chunkIndex = 0
                 While ChunkActual > 0
                     localFile.Write(Buf, 0, ChunkActual)
                     ChunkActual = phoneFile.Read(Buf, 0, ChunkLen)
-                    xx = System.Environment.TickCount
-                    If (xx - currentTick) > 500 Then
+                    nowTick = System.Environment.TickCount
+                    If (nowTick - lastCheckTick) > 500 Then
                         If File.Exists(semaphorePath) = False Then
                             copycancelled = True
                             Exit While
                         Else
 
-                            currentTick = xx
-                            Console.WriteLine("curchunk" & vbTab & Format(waiterchunk, "0") & "/" & label)
+                            lastCheckTick = nowTick
+                            Console.WriteLine("curchunk" & vbTab & Format(chunkIndex, "0") & "/" & label)
                         End If
                     End If
-                    waiterchunk += 1
+                    chunkIndex += 1
                 End While
                 phoneFile.Close()
                 localFile.Close()
