@@ -142,8 +142,7 @@ Public Class MyiPhone
             ' checked only when more than 500 ms have passed since the last check or progress
             ' line.
             Dim semaphorePath As String = Path.GetTempPath & "dpcopypipe.lck"
-            Dim isemaphoreStream As FileStream = File.Create(semaphorePath)
-            isemaphoreStream.Close()
+            File.Create(semaphorePath).Close()
             copycancelled = False
 
             label = Format(Me.FileSize(sourceOnPhone) \ System.Convert.ToUInt64(ChunkLen), "0")
