@@ -16,7 +16,7 @@ Public Class PipeTests
         Directory.CreateDirectory(Path.Combine(phone, "Music"))
         File.WriteAllText(Path.Combine(phone, "DCIM", "100APPLE", "IMG_0001.JPG"), "jpeg")
         File.WriteAllText(Path.Combine(phone, "Notes.txt"), "notes")
-        ' 196610 bytes are 3 chunks of 65536 but only 2 of 65537, and round up to 3.
+        ' 196610 bytes are 3 chunks of 65536 but only 2 whole chunks of 65537, where rounding would give 3.
         File.WriteAllBytes(Path.Combine(phone, "video.mov"), RandomNumberGenerator.GetBytes(196610))
     End Sub
 
